@@ -8,7 +8,7 @@ Module InstallHost
         Dim uninstall As Boolean = args.Contains("/u")
         Dim assemblyPath As String = GetType(PelmeVia.ProjectInstaller).Assembly.Location
         ' Mono's InstallContext takes each argument without its leading "/"; .NET's takes either.
-        Dim contextArgs = args.Where(Function(a) a <> "/u").Concat({"/assemblypath=" & assemblyPath}).Select(Function(a) a.TrimStart("/"c, "-"c))
+        Dim contextArgs = args.Where(Function(a) a <> "/u").Select(Function(a) a.TrimStart("/"c, "-"c)).Concat({"assemblypath=" & assemblyPath})
         Dim installer As New PelmeVia.ProjectInstaller()
         installer.Context = New InstallContext(Nothing, contextArgs.ToArray())
         Dim state As New Hashtable()
