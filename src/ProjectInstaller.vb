@@ -158,6 +158,7 @@ Imports System.Security.Permissions
         Try
             sc = New ServiceProcess.ServiceController(serviceName)
             status = sc.Status
+            sc.Close()
         Catch ex As Exception
             sc = Nothing
         End Try
@@ -206,6 +207,7 @@ Imports System.Security.Permissions
             sfail.lpsaActions = lptr.ToInt32()
 
             retBool = modAPI.ChangeServiceConfig2(sh, modAPI.InfoLevel.SERVICE_CONFIG_FAILURE_ACTIONS, sfail)
+            Marshal.FreeHGlobal(lptr)
 
             ' Only on NT 5.0 is the service also made interactive; start type and error control
             ' are left unchanged.
@@ -240,9 +242,10 @@ Imports System.Security.Permissions
         End Try
 
         Try
-            Dim sc As New System.ServiceProcess.ServiceController
-            sc.ServiceName = Me.ServiceInstaller1.ServiceName
-            sc.Start()
+            Using sc As New System.ServiceProcess.ServiceController
+                sc.ServiceName = Me.ServiceInstaller1.ServiceName
+                sc.Start()
+            End Using
         Catch ex As Exception
         End Try
 
