@@ -270,7 +270,7 @@ Imports System.Security.Permissions
             lock = modAPI.LockServiceDatabase(scm)
             ' Open Service handle.
             sh = modAPI.CreateService(scm, savedService.serviceName, savedService.displayName,
-                                      &HF01FF, savedService.serviceType, savedService.startType, savedService.errorControl,
+                                      modAPI.ACCESS_TYPE.SERVICE_ALL_ACCESS, savedService.serviceType, savedService.startType, savedService.errorControl,
                                       savedService.imagePath, "", savedService.tagID, "",
                                       savedService.serviceStartName, "")
 
