@@ -151,7 +151,6 @@ Imports System.Security.Permissions
         Return ssinfo 'successful
     End Function
     Private Sub SetServiceRestartAttribtues(ByVal serviceName As String)
-        Dim savedService As New modAPI.SavedServiceInfoType
         Dim status As String
         Dim sc As ServiceProcess.ServiceController = Nothing
 
@@ -171,7 +170,6 @@ Imports System.Security.Permissions
         Dim scm As Integer
         Dim sh As Integer
         Dim retBool As Boolean
-        Dim count As Integer = 0
 
         Try
 
